@@ -375,9 +375,9 @@ Module DropboxPortable
         If blnRecursive Then
             Dim strDirectories() As String = System.IO.Directory.GetDirectories(strSourceDir)
             For intLoop = 0 To strDirectories.GetUpperBound(0)
-                ' The name is taken after the last backslash, so subfolders are recreated under
-                ' the target with the same names.
-                intBackslashPos = strDirectories(intLoop).LastIndexOf("\")
+                ' The name is taken after the last directory separator, so subfolders are
+                ' recreated under the target with the same names.
+                intBackslashPos = strDirectories(intLoop).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
                 Dim strDirName As String = strDirectories(intLoop).Substring(intBackslashPos + 1, strDirectories(intLoop).Length - (intBackslashPos + 1))
                 System.IO.Directory.CreateDirectory(strTargetDir + strDirName)
                 CopyFilesRecursive(strDirectories(intLoop), strTargetDir + strDirName, blnRecursive, blnOverwrite)
@@ -385,7 +385,7 @@ Module DropboxPortable
         End If
         Dim strFiles() As String = System.IO.Directory.GetFiles(strSourceDir)
         For intLoop = 0 To strFiles.GetUpperBound(0)
-            intBackslashPos = strFiles(intLoop).LastIndexOf("\")
+            intBackslashPos = strFiles(intLoop).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
             Dim strFileName As String = strFiles(intLoop).Substring(intBackslashPos + 1, strFiles(intLoop).Length - (intBackslashPos + 1))
             Try
                 System.IO.File.Copy(strFiles(intLoop), strTargetDir + strFileName, False)

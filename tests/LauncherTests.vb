@@ -81,6 +81,27 @@ Public Class LauncherTests
         Assert.False(File.Exists(strDb))
     End Sub
 
+    <Fact>
+    Public Sub OldSettingsFolderUnderDataIsMovedIntoPlace()
+        Dim strOld As String = Path.Combine(strData, "Old", "Dropbox")
+        Dim strTarget As String = Path.GetDirectoryName(strDb)
+        CreateDb(Path.Combine(strOld, "dropbox.db"))
+        File.WriteAllText(Path.Combine(strOld, "host.db"), "old")
+        Directory.CreateDirectory(Path.Combine(strOld, "sub"))
+        File.WriteAllText(Path.Combine(strOld, "sub", "x.txt"), "x")
+        Directory.CreateDirectory(strTarget)
+        File.WriteAllText(Path.Combine(strTarget, "host.db"), "kept")
+        Directory.CreateDirectory(strSync)
+
+        Main()
+
+        Assert.Equal(1, ClientsRunning(1))
+        KillDropbox()
+        Assert.Equal("kept", File.ReadAllText(Path.Combine(strTarget, "host.db")))
+        Assert.Equal("x", File.ReadAllText(Path.Combine(strTarget, "sub", "x.txt")))
+        Assert.Equal(strSync, ReadDbPath(strDb))
+    End Sub
+
     Private Function LaunchWith(strConfig As String) As String
         Dim strFile As String = Path.Combine(strBase, "DropboxPortable.xml")
         If strConfig Is Nothing Then
