@@ -93,11 +93,10 @@ Module DropboxPortable
 
         If Not FileExists(strDbFile) Then
 
-            ' The DocFolderPaths value is read before the client starts and written back right
-            ' after it is started.
+            ' The DocFolderPaths value is read before the client starts and written back once
+            ' setup has stopped it.
             BackupDocsKey()
             RunDropbox()
-            RestoreDocsKey()
 
             Dim intStart As Double
             Dim strIntro As String
@@ -116,6 +115,7 @@ Module DropboxPortable
             Loop
 
             KillDropbox()
+            RestoreDocsKey()
 
             Dim blnDropboxPath As Boolean = False
             Try
@@ -181,12 +181,12 @@ Module DropboxPortable
     End Sub
 
     ''' <summary>
-    ''' This needs RunDropbox to have started a process first. Errors while deleting the optional
-    ''' file are ignored.
+    ''' A client that RunDropbox did not start, or that has already exited, is not killed. Errors
+    ''' while deleting the optional file are ignored.
     ''' </summary>
     Public Sub KillDropbox(Optional strRemoveFile As String = "")
 
-        procDropbox.Kill()
+        If procDropbox IsNot Nothing AndAlso Not procDropbox.HasExited Then procDropbox.Kill()
 
         If strRemoveFile <> "" Then
             Try
@@ -237,7 +237,7 @@ Module DropboxPortable
         Try
             Dim objSQLCmd As SQLiteCommand
             Dim objSQLConn As SQLiteConnection
-            Dim strFixed As String = Convert.ToBase64String(StrToByteArray("V" & strPath.Replace("\", "\u005C") & vbLf & "p1" & vbLf & "."))
+            Dim strFixed As String = Convert.ToBase64String(StrToByteArray("V" & System.Text.RegularExpressions.Regex.Replace(strPath.Replace("\", "\u005C"), "[^\x00-\x7F]", Function(m) "\u" & AscW(m.Value).ToString("X4")) & vbLf & "p1" & vbLf & "."))
 
             objSQLConn = New SQLiteConnection
 

@@ -49,6 +49,10 @@ Public Class LauncherTests
         Assert.Equal(1, ClientsRunning(1))
         KillDropbox()
         Assert.Equal(strSync, ReadDbPath(strDb))
+
+        ' Letters beyond ASCII are kept, as \u escapes.
+        Directory.CreateDirectory(Path.Combine(strBox, "Café Ж"))
+        Assert.Equal(Path.Combine(strBox, "Café Ж"), LaunchWith("<config name=""DropboxPath"">..\Box\Café Ж</config>"))
     End Sub
 
     <Fact>
@@ -65,19 +69,22 @@ Public Class LauncherTests
         BackupDocsKey()
         RunDropbox()
         Registry.SetValue(strDocsKey, Environment.UserName, "changed by the client")
-        RestoreDocsKey()
-        Assert.Equal("docs", Registry.GetValue(strDocsKey, Environment.UserName, Nothing))
 
         ' The stand-in creates its settings where APPDATA points.
         For intTry As Integer = 1 To 100
             If File.Exists(strDb) AndAlso New FileInfo(strDb).Length > 0 AndAlso Not File.Exists(strDb & "-journal") Then Exit For
             Thread.Sleep(100)
         Next
+        KillDropbox()
+        Assert.Equal(0, ClientsRunning(0))
+        RestoreDocsKey()
+        Assert.Equal("docs", Registry.GetValue(strDocsKey, Environment.UserName, Nothing))
+
         UpdateDbPath(strDb, strSync)
         Assert.Equal(strSync, ReadDbPath(strDb))
 
+        ' Cancelling setup after the client was stopped deletes its settings.
         KillDropbox(strDb)
-        Assert.Equal(0, ClientsRunning(0))
         Assert.False(File.Exists(strDb))
     End Sub
 
@@ -130,7 +137,8 @@ Public Class LauncherTests
         End Using
     End Sub
 
-    ' The folder in the dropbox_path value, whose backslashes are written as \u005C.
+    ' The folder in the dropbox_path value, whose backslashes and letters beyond ASCII are written
+    ' as \u escapes.
     Private Function ReadDbPath(strFile As String) As String
         Using objSQLConn As New SQLiteConnection("Data Source=" & strFile & ";")
             objSQLConn.Open()
@@ -140,9 +148,9 @@ Public Class LauncherTests
                 Dim strValue As String = Encoding.ASCII.GetString(Convert.FromBase64String(objSQLCmd.ExecuteScalar()))
                 Assert.StartsWith("V", strValue)
                 Assert.EndsWith(vbLf & "p1" & vbLf & ".", strValue)
-                Dim strPath As String = strValue.Substring(1, strValue.Length - 6).Replace("\u005C", Path.DirectorySeparatorChar)
-                Assert.DoesNotContain("\", strPath)
-                Return Path.GetFullPath(strPath)
+                Dim strPath As String = strValue.Substring(1, strValue.Length - 6)
+                Assert.DoesNotMatch("\\(?!u[0-9A-F]{4})", strPath)
+                Return Path.GetFullPath(Regex.Unescape(strPath).Replace("\", Path.DirectorySeparatorChar))
             End Using
         End Using
     End Function
