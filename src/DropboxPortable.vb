@@ -48,7 +48,7 @@ Module DropboxPortable
                 Dim node As XmlNode
                 For Each node In nodeList
                     ' When a name repeats, the later element's text wins.
-                    config.Item(node.Attributes("name").InnerText) = node.InnerText
+                    Config.Item(node.Attributes("name").InnerText) = node.InnerText
                 Next
 
             Catch ex As Exception
@@ -98,19 +98,19 @@ Module DropboxPortable
             BackupDocsKey()
             RunDropbox()
 
-            Dim intStart As Double
+            Dim dblStart As Double
             Dim strIntro As String
 
             ' The prompt is shown again if it was closed within 5 seconds of first showing. Timer
             ' counts seconds since midnight.
-            intStart = Timer
+            dblStart = Timer
             Do
                 MsgBox(strIntro & _
                 "Welcome to DropboxPortable " & Assembly.GetExecutingAssembly.GetName.Version.ToString & "." & vbCrLf & vbCrLf & _
                 "IMPORTANT: Please pay careful attention to these instructions! DO NOT CLOSE THIS PROMPT YET!" & vbCrLf & vbCrLf & _
                 "In just a moment, the Dropbox setup will launch. Please fill in your information, but STOP as soon as you get to the ""Welcome to Dropbox, XXXX!"" page!" & vbCrLf & vbCrLf & _
                 "At this point, you will press OK on this box, Dropbox will restart, and everything will start syncing. You should only see this message once.", MsgBoxStyle.Information + MsgBoxStyle.SystemModal, "DropboxPortable Setup")
-                If Timer - intStart >= 5 Then Exit Do
+                If Timer - dblStart >= 5 Then Exit Do
                 strIntro = "Looks like you may have accidentally closed the VERY IMPORTANT MESSAGE. Let's try this again..." & vbCrLf & vbCrLf
             Loop
 
@@ -370,23 +370,23 @@ Module DropboxPortable
         If Not strTargetDir.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
             strTargetDir = strTargetDir + System.IO.Path.DirectorySeparatorChar
         End If
-        Dim intBackslashPos As Integer
+        Dim intSeparatorPos As Integer
         Dim intLoop As Integer
         If blnRecursive Then
             Dim strDirectories() As String = System.IO.Directory.GetDirectories(strSourceDir)
             For intLoop = 0 To strDirectories.GetUpperBound(0)
                 ' The name is taken after the last directory separator, so subfolders are
                 ' recreated under the target with the same names.
-                intBackslashPos = strDirectories(intLoop).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
-                Dim strDirName As String = strDirectories(intLoop).Substring(intBackslashPos + 1, strDirectories(intLoop).Length - (intBackslashPos + 1))
+                intSeparatorPos = strDirectories(intLoop).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
+                Dim strDirName As String = strDirectories(intLoop).Substring(intSeparatorPos + 1, strDirectories(intLoop).Length - (intSeparatorPos + 1))
                 System.IO.Directory.CreateDirectory(strTargetDir + strDirName)
                 CopyFilesRecursive(strDirectories(intLoop), strTargetDir + strDirName, blnRecursive, blnOverwrite)
             Next
         End If
         Dim strFiles() As String = System.IO.Directory.GetFiles(strSourceDir)
         For intLoop = 0 To strFiles.GetUpperBound(0)
-            intBackslashPos = strFiles(intLoop).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
-            Dim strFileName As String = strFiles(intLoop).Substring(intBackslashPos + 1, strFiles(intLoop).Length - (intBackslashPos + 1))
+            intSeparatorPos = strFiles(intLoop).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
+            Dim strFileName As String = strFiles(intLoop).Substring(intSeparatorPos + 1, strFiles(intLoop).Length - (intSeparatorPos + 1))
             Try
                 System.IO.File.Copy(strFiles(intLoop), strTargetDir + strFileName, False)
             Catch ex As Exception
