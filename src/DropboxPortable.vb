@@ -75,8 +75,6 @@ Module DropboxPortable
 
     Public Sub LaunchDropbox(strPath As String)
 
-        Dim strDbFile As String = strDbPath
-
         If Not FolderExists(strDataPath) Then
             Try
                 Directory.CreateDirectory(strDataPath)
@@ -87,11 +85,11 @@ Module DropboxPortable
 
         ' A dropbox.db found anywhere under Data has its folder copied into the expected place,
         ' with existing files kept.
-        If Not FileExists(strDbFile) Then
+        If Not FileExists(strDbPath) Then
             SearchAndCopy()
         End If
 
-        If Not FileExists(strDbFile) Then
+        If Not FileExists(strDbPath) Then
 
             ' The DocFolderPaths value is read before the client starts and written back once
             ' setup has stopped it.
@@ -130,13 +128,13 @@ Module DropboxPortable
                     If MsgBox("A problem occurred while trying to create your Dropbox folder. Please manually create the folder below and then press OK to continue." & vbCrLf & vbCrLf & strPath, MsgBoxStyle.Critical + MsgBoxStyle.OkCancel + MsgBoxStyle.SystemModal, "DropboxPortable Error") = MsgBoxResult.Cancel Then
                         ' Deleting the settings database on cancel makes the next launch repeat
                         ' first-time setup, because setup is chosen by the database being absent.
-                        KillDropbox(strDbFile)
+                        KillDropbox(strDbPath)
                         Exit Sub
                     End If
                 Loop Until FolderExists(strPath)
             End If
 
-            UpdateDbPath(strDbFile, strPath)
+            UpdateDbPath(strDbPath, strPath)
             RunDropbox()
 
             MsgBox("In just a moment, Dropbox will be running again and your files will begin syncing to your portable device." & vbCrLf & vbCrLf & "Should you have any problems, please contact the developer at developer@mail.example", MsgBoxStyle.Information + MsgBoxStyle.SystemModal, "DropboxPortable Setup")
@@ -150,7 +148,7 @@ Module DropboxPortable
             Else
                 ' The sync folder is written on every launch, so the database follows the drive if
                 ' its letter or base path changes.
-                UpdateDbPath(strDbFile, strPath)
+                UpdateDbPath(strDbPath, strPath)
                 RunDropbox()
             End If
         End If
@@ -292,7 +290,7 @@ Module DropboxPortable
             Return infoTempFile.Exists
         Catch ex As Exception
             ' Any exception from the path, such as an invalid path, is treated as not existing.
-            Return 0
+            Return False
         End Try
     End Function
 
@@ -301,7 +299,7 @@ Module DropboxPortable
             Dim infoFolder As DirectoryInfo = New DirectoryInfo(strFolderPath)
             Return infoFolder.Exists
         Catch ex As Exception
-            Return 0
+            Return False
         End Try
     End Function
 
